@@ -21,7 +21,6 @@ Public Class license_unregister_phone
 
     Sub ProcessRequest(ByVal context As System.Web.HttpContext) Implements System.Web.IHttpHandler.ProcessRequest
 
-        Dim jsonResponse As New Structures.HandlerResponse.ResponseSoftphoneAPI
         Dim JS As New JavaScriptSerializer
         Dim data As String = context.Request.QueryString("form_data")
         Dim registerPhone As Structures.HandlerRequest.RegisterPhone = JS.Deserialize(Of Structures.HandlerRequest.RegisterPhone)(data)
@@ -97,7 +96,6 @@ Public Class license_reset_lite
 
     Sub ProcessRequest(ByVal context As System.Web.HttpContext) Implements System.Web.IHttpHandler.ProcessRequest
         Dim jsonResponse As New structures.HandlerResponse.ResponseSoftphoneAPI
-        Dim JS As New JavaScriptSerializer
         Dim appLicense As XLicense.Lic = HttpContext.Current.Application("AppVarName_License")
         Dim reqParams As New RequestUrlParams(HttpContext.Current.Request, 1033)
 
