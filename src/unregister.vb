@@ -95,7 +95,7 @@ Public Class license_reset_lite
     Implements System.Web.IHttpHandler
 
     Sub ProcessRequest(ByVal context As System.Web.HttpContext) Implements System.Web.IHttpHandler.ProcessRequest
-        Dim jsonResponse As New structures.HandlerResponse.ResponseSoftphoneAPI
+        Dim jsonResponse As New Structures.HandlerResponse.ResponseSoftphoneAPI
         Dim appLicense As XLicense.Lic = HttpContext.Current.Application("AppVarName_License")
         Dim reqParams As New RequestUrlParams(HttpContext.Current.Request, 1033)
 
